@@ -104,6 +104,15 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub DiskAnswersTheDrivesVolumeAndSizes()
+        Start()
+        Dim Root As New IO.DriveInfo("/")
+        Assert.EndsWith("Volume: " & Root.VolumeLabel & vbCrLf & "TotalSize: " & SetBytes(Root.TotalSize) & vbCrLf &
+                        "FreeSpace: " & SetBytes(Root.AvailableFreeSpace) & vbCrLf, Ask("disk", "/"))
+        Assert.EndsWith(vbCrLf & "Error reading disk", Ask("disk", "/nonexistent"))
+    End Sub
+
+    <Fact>
     Public Sub LockedPathsAreForbiddenAndMissingOnesNotFound()
         Dim Locked As String = IO.Path.Combine(Media, "sub")
         Start("LockInDirectory=" & Media & vbLf & "LockOutDirectory=/nowhere;" & Locked, DebugLevel:=1)
