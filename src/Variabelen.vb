@@ -24,8 +24,9 @@ Module Variabelen
             Line = Trim(Line)
             If Line.StartsWith("[") Then
                 InSection = (Line = "[" & Section & "]")
-            ElseIf InSection AndAlso InStr(Line, "=") > 0 AndAlso Trim(Split(Line, "=", 2)(0)) = Key Then
-                Return Trim(Split(Line, "=", 2)(1))
+            ElseIf InSection Then
+                Dim Pair() As String = Split(Line, "=", 2)
+                If Pair.Length = 2 AndAlso Trim(Pair(0)) = Key Then Return Trim(Pair(1))
             End If
         Next
         Return DefaultValue
