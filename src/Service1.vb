@@ -78,13 +78,13 @@ Public Class Service1
             ' Addresses containing ':' are IPv6 and are skipped, so only IPv4 gets a listener.
             If InStr(ipadr(i).ToString, ":") = 0 Then
                 Variabelen.LokalIpRange &= "<ip>" & CStr(ipadr(i).ToString) & "</ip>"
-                ' The lambda reads i when the thread runs, not when it is created.
-                t = New Thread(Sub() StartServer(ipadr(i))) ' create the thread
+                ' Each pass has its own address, so the lambda keeps this one however late the thread runs.
+                Dim address As IPAddress = ipadr(i)
+                t = New Thread(Sub() StartServer(address)) ' create the thread
                 ' Background threads do not keep the process alive once the service stops.
                 t.IsBackground = True
                 t.Priority = ThreadPriority.AboveNormal
                 t.Start()                   ' start the thread
-                ' The pause lets the new thread read ipadr(i) before the loop moves i on.
                 Thread.Sleep(500)           ' Give the thread some time to start
 
             End If
