@@ -71,11 +71,11 @@ Module InfoHandeling
     End Function
 
     ''' <summary>
-    ''' These module-wide counters are filled by GetFolderSizeFunct and reset by each GetFolderSize
-    ''' call.
+    ''' These counters are filled by GetFolderSizeFunct and reset by each GetFolderSize call. Each
+    ''' thread has its own, so requests counting at the same time don't mix them.
     ''' </summary>
-    Public FolderCount As Integer
-    Public FileCount As Integer
+    <ThreadStatic> Public FolderCount As Integer
+    <ThreadStatic> Public FileCount As Integer
 
     Public Function GetFolderSize(ByVal DirPath As String, Optional ByVal IncludeSubFolders As Boolean = True) As String
 

@@ -101,6 +101,16 @@ Public Class ServiceTests
     Public Sub FolderSizeCountsSubfolders()
         Start()
         Assert.EndsWith("Size: 9 Bytes" & vbCrLf & "Files: 3" & vbCrLf & "Folders: 3", Ask("foldersize", Media))
+
+        ' A request counting a larger folder at the same time doesn't change these counts.
+        Dim Many As String = Media & "Many"
+        For i = 1 To 1000
+            IO.Directory.CreateDirectory(IO.Path.Combine(Many, CStr(i)))
+        Next
+        Dim Other As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() Ask("foldersize", Many))
+        Do
+            Assert.EndsWith("Files: 3" & vbCrLf & "Folders: 3", Ask("foldersize", Media))
+        Loop Until Other.IsCompleted
     End Sub
 
     <Fact>
