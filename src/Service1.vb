@@ -77,7 +77,7 @@ Public Class Service1
         For i = 0 To UBound(ipadr)
             ' Addresses containing ':' are IPv6 and are skipped, so only IPv4 gets a listener.
             If InStr(ipadr(i).ToString, ":") = 0 Then
-                Variabelen.LokalIpRange &= "<ip>" & CStr(ipadr(i).ToString) & "</ip>"
+                Variabelen.LokalIpRange &= "<ip>" & ipadr(i).ToString & "</ip>"
                 ' Each pass has its own address, so the lambda keeps this one however late the thread runs.
                 Dim address As IPAddress = ipadr(i)
                 t = New Thread(Sub() StartServer(address)) ' create the thread
@@ -101,7 +101,7 @@ Public Class Service1
         Variabelen.DebugLevel = CInt(Variabelen.GetFromIni(My.Application.Info.DirectoryPath & "\settings.ini", "webserver", "DebugLevel", "0"))
 
         Dim mysocket As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-        AppendToLog(My.Application.Info.DirectoryPath & "\Loging.txt", "Listening @: " & CStr(endPoint.ToString), "Service")
+        AppendToLog(My.Application.Info.DirectoryPath & "\Loging.txt", "Listening @: " & endPoint.ToString, "Service")
 
         ' Bind the socket to the endpoint and makes it listen for connections.
         mysocket.Bind(endPoint)
