@@ -81,9 +81,7 @@ Module InfoHandeling
 
         FileCount = 0
         FolderCount = 0
-        ' The Long total goes through String before SetBytes formats it.
-        Dim Size As String = GetFolderSizeFunct(DirPath, IncludeSubFolders)
-        GetFolderSize = "Size: " & SetBytes(Size) & vbNewLine
+        GetFolderSize = "Size: " & SetBytes(GetFolderSizeFunct(DirPath, IncludeSubFolders)) & vbNewLine
         GetFolderSize &= "Files: " & FileCount & vbNewLine
         GetFolderSize &= "Folders: " & FolderCount
 
